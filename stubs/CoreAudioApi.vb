@@ -53,6 +53,8 @@ Namespace NAudio.CoreAudioApi
     Public Class AudioMeterInformation
         Private ReadOnly path As String
         Private ReadOnly enumerated As Stopwatch
+        Private samples As Single()
+        Private rate, channels As Integer
 
         Friend Sub New(path As String, enumerated As Stopwatch)
             Me.path = path
@@ -62,30 +64,34 @@ Namespace NAudio.CoreAudioApi
         ' The highest absolute sample over the last 10 ms played, the file starting over at its end.
         Public ReadOnly Property MasterPeakValue As Single
             Get
-                Using reader As New WaveFileReader(path)
-                    Dim format = reader.WaveFormat
-                    Dim frames = reader.Length \ format.BlockAlign
-                    If frames = 0 Then Return 0
-                    Dim window = Math.Min(frames, Math.Max(1L, format.SampleRate \ 100))
-                    Dim played = CLng(enumerated.Elapsed.TotalSeconds * format.SampleRate)
-                    Dim start = ((played - window) Mod frames + frames) Mod frames
-                    reader.Position = start * format.BlockAlign
-                    Dim samples = reader.ToSampleProvider()
-                    Dim buffer(CInt(window * format.Channels) - 1) As Single
-                    Dim filled = 0
-                    While filled < buffer.Length
-                        Dim read = samples.Read(buffer, filled, buffer.Length - filled)
-                        If read = 0 Then reader.Position = 0
-                        filled += read
-                    End While
-                    Dim peak As Single = 0
-                    For Each sample In buffer
-                        peak = Math.Max(peak, Math.Abs(sample))
-                    Next
-                    Return peak
-                End Using
+                If samples Is Nothing Then Decode()
+                If samples.Length = 0 Then Return 0
+                Dim window = Math.Min(samples.Length, Math.Max(1, rate \ 100) * channels)
+                Dim played = CLng(enumerated.Elapsed.TotalSeconds * rate) * channels
+                Dim peak As Single = 0
+                For i = played - window To played - 1
+                    peak = Math.Max(peak, Math.Abs(samples(CInt((i Mod samples.Length + samples.Length) Mod samples.Length))))
+                Next
+                Return peak
             End Get
         End Property
+
+        ' Reads the whole file once, so a reading does no file work.
+        Private Sub Decode()
+            Using reader As New WaveFileReader(path)
+                rate = reader.WaveFormat.SampleRate
+                channels = reader.WaveFormat.Channels
+                Dim provider = reader.ToSampleProvider()
+                Dim all As New List(Of Single)
+                Dim buffer(rate * channels - 1) As Single
+                Dim read = provider.Read(buffer, 0, buffer.Length)
+                While read > 0
+                    all.AddRange(buffer.Take(read))
+                    read = provider.Read(buffer, 0, buffer.Length)
+                End While
+                samples = all.ToArray()
+            End Using
+        End Sub
     End Class
 
 End Namespace
