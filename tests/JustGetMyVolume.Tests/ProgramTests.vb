@@ -24,6 +24,14 @@ Public Class ProgramTests
         Return folder
     End Function
 
+    ' Headset at 0.5 and Speakers at 0.25, written out of name order.
+    Private Shared Function NewDevices() As String
+        Dim folder = NewFolder()
+        WriteDevice(folder, "Speakers", 0.25F)
+        WriteDevice(folder, "Headset", 0.5F)
+        Return folder
+    End Function
+
     Private Shared Function Start(devices As String) As Process
         Dim info As New ProcessStartInfo(Path.Combine(exeFolder, "JustGetMyVolume.exe")) With {
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
@@ -68,10 +76,8 @@ Public Class ProgramTests
 
     <Fact>
     Public Sub ListsReadableDevicesInNameOrderWithoutGaps()
-        Dim devices = NewFolder()
-        WriteDevice(devices, "Speakers", 0.5F)
+        Dim devices = NewDevices()
         File.WriteAllText(Path.Combine(devices, "Broken.wav"), "no wav")
-        WriteDevice(devices, "Headset", 0.25F)
         Run(devices, Sub(program)
                          Assert.Equal({"0. Headset", "1. Speakers"},
                                       ReadUntil(program, "Please choose a device above that has the volume you want!"))
@@ -80,43 +86,37 @@ Public Class ProgramTests
 
     <Fact>
     Public Sub RefusesWrongNumbersAndTakesNonNumericAsDeviceZero()
-        Dim devices = NewFolder()
-        WriteDevice(devices, "Headset", 0.5F)
-        WriteDevice(devices, "Speakers", 0.5F)
-        Run(devices, Sub(program)
-                         ReadUntil(program, Prompt)
-                         program.StandardInput.WriteLine("2")
-                         Assert.Equal("sorry, wrong number.", ReadLine(program))
-                         program.StandardInput.WriteLine("1")
-                         Assert.Equal("you choosed: Speakers", ReadLine(program))
-                     End Sub,
-                     Sub(program)
-                         ReadUntil(program, Prompt)
-                         program.StandardInput.WriteLine("loud")
-                         Assert.Equal("you choosed: Headset", ReadLine(program))
-                     End Sub)
+        Run(NewDevices(), Sub(program)
+                              ReadUntil(program, Prompt)
+                              program.StandardInput.WriteLine("2")
+                              Assert.Equal("sorry, wrong number.", ReadLine(program))
+                              program.StandardInput.WriteLine("1")
+                              Assert.Equal("you choosed: Speakers", ReadLine(program))
+                          End Sub,
+                          Sub(program)
+                              ReadUntil(program, Prompt)
+                              program.StandardInput.WriteLine("loud")
+                              Assert.Equal("you choosed: Headset", ReadLine(program))
+                          End Sub)
     End Sub
 
     <Fact>
     Public Sub WritesAndPrintsTheChosenDevicesLevel()
-        Dim devices = NewFolder()
-        WriteDevice(devices, "Headset", 0.5F)
-        WriteDevice(devices, "Speakers", 0.25F)
         File.WriteAllText(levelFile, "99")
-        Run(devices, Sub(program)
-                         ReadUntil(program, Prompt)
-                         Assert.False(File.Exists(levelFile), "the old level file stays")
-                         program.StandardInput.WriteLine("1")
-                         ReadUntil(program, "you choosed: Speakers")
-                         Assert.Equal("25", ReadLine(program))
-                         ' The program rewrites the file all the time: wait for a whole write.
-                         Dim level = ""
-                         Dim deadline = Date.Now.AddSeconds(20)
-                         While level = "" AndAlso Date.Now < deadline
-                             level = File.ReadAllText(levelFile)
-                         End While
-                         Assert.Equal("25", level)
-                     End Sub)
+        Run(NewDevices(), Sub(program)
+                              ReadUntil(program, Prompt)
+                              Assert.False(File.Exists(levelFile), "the old level file stays")
+                              program.StandardInput.WriteLine("1")
+                              ReadUntil(program, "you choosed: Speakers")
+                              Assert.Equal("25", ReadLine(program))
+                              ' The program rewrites the file all the time: wait for a whole write.
+                              Dim level = ""
+                              Dim deadline = Date.Now.AddSeconds(20)
+                              While level = "" AndAlso Date.Now < deadline
+                                  level = File.ReadAllText(levelFile)
+                              End While
+                              Assert.Equal("25", level)
+                          End Sub)
     End Sub
 
     <Fact>
