@@ -9,10 +9,10 @@ Module MainModule
         Dim CurDevice As MMDevice
         Dim myDevices = New List(Of MMDevice)
         Dim choosedDeviceNum As Integer = -1
-        Dim directory as String=My.Application.Info.DirectoryPath
-        if not directory.EndsWith("\") then directory &="\"
-        directory &= "justgetmyvolume.txt"
-        System.IO.File.Delete(directory)
+        Dim filePath as String=My.Application.Info.DirectoryPath
+        if not filePath.EndsWith("\") then filePath &="\"
+        filePath &= "justgetmyvolume.txt"
+        System.IO.File.Delete(filePath)
 
         For Each CurDevice In devEnum.EnumerateAudioEndPoints(DataFlow.All, DeviceState.Active)
             Try
@@ -55,7 +55,7 @@ Module MainModule
                 End If
                 Try
                     ' Write errors are ignored, and the next loop tries again.
-                    IO.File.WriteAllText(directory, choosedDeviceNum.ToString())
+                    IO.File.WriteAllText(filePath, choosedDeviceNum.ToString())
                 Catch
                 End Try
                 System.Threading.Thread.Sleep(8)
